@@ -236,7 +236,7 @@ Public Class Form1
                     txdata = LineInput(1)
                     If Mid(txdata, 4, 1) = "7" Then
                         FileClose(1)
-                        crc2 = Hex$(crc)
+                        crc2 = Hex$(crc).PadLeft(4, "0"c)
                         txtResult.AppendText("File CRC - " & Hex$(crc))
                         If crc1 = crc2 Then
                             txtResult.AppendText(Space(30) & "PASS" + Chr(&HA))
