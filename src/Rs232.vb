@@ -1,8 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.IO.Ports
-
 ''' <summary>
 ''' The program's serial port: "COM" and a number, opened over System.IO.Ports.SerialPort.
 ''' </summary>

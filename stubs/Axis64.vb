@@ -1,8 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.IO
-
 ''' <summary>
 ''' Stand-in for the AXiS 64 device, not the device itself: it serves its end of a
 ''' pseudo-terminal (the path given as its one argument; the program's COMn is the other end)

@@ -1,11 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Reflection
-Imports System.Threading
-
 ''' <summary>
 ''' Each test runs a real Form1, shown, with COM1 a link in a fresh working folder to a
 ''' pseudo-terminal whose other end the AXiS 64 stand-in serves.
