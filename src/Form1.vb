@@ -352,6 +352,7 @@ Public Class Form1
 
 
     Private Sub cmdUpgrade_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdUpgrade.Click
+        startenable = 0
         FolderBrowserDialog1.Description = "Please select the folder containing the firmware release"
         FolderBrowserDialog1.ShowDialog()
         fpath = FolderBrowserDialog1.SelectedPath

@@ -121,6 +121,8 @@ Public Class Form1Tests
     <Fact>
     Public Sub FirmwareLackingAFileIsRefusedAndStartAsksForIt()
         OpenAndProgrammeMode()
+        ' A folder chosen before, with all three files, no longer counts.
+        ChooseFirmware(sample)
         ChooseFirmware(FirmwareCopy("mkey"))
         form.cmdStart.PerformClick()
         Assert.Equal({"HEX file MKEYx_x.HEX not found", "Please select Firmware Location"}, boxes)
