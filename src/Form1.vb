@@ -218,6 +218,7 @@ Public Class Form1
                 End If
             Case 13
                 get_packet()
+                crc1 = ""
                 If pktOK = 1 Then
                     'extract the pucmd from the byte
                     k = Asc(Mid(rxdata, 3, 1)) And &HF

@@ -3,8 +3,9 @@ Option Explicit On
 
 ''' <summary>
 ''' Stand-in for the AXiS 64 device, not the device itself: it serves its end of a
-''' pseudo-terminal (the path given as its one argument; the program's COMn is the other end)
-''' and answers Form1's frames from what it receives: mode, ACK/NAK and each block's CRC.
+''' pseudo-terminal (the path given as its first argument; the program's COMn is the other end)
+''' and answers Form1's frames from what it receives: mode, ACK/NAK and each block's CRC. A second
+''' argument names a one-byte command it leaves unanswered, as a device that missed it.
 ''' </summary>
 Module Axis64
 
@@ -12,10 +13,12 @@ Module Axis64
     Private lineIn, lineOut As FileStream
     Private programmeMode As Boolean
     Private blockCrc(127) As Integer
+    Private unanswered As Integer = -1
 
     Sub Main(ByVal args() As String)
         lineIn = New FileStream(args(0), FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 1)
         lineOut = New FileStream(args(0), FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1)
+        If args.Length > 1 Then unanswered = CInt(args(1))
         For b As Integer = 0 To 127
             blockCrc(b) = &HFFFF
         Next
@@ -56,6 +59,7 @@ Module Axis64
 
     Private Sub Answer(ByVal payload As String)
         Dim cmd As Integer = Asc(payload)
+        If cmd = unanswered And Len(payload) = 1 Then Return
         If Len(payload) > 1 Then
             If cmd Mod 16 = 0 AndAlso cmd <= 64 AndAlso RecordOk(Mid(payload, 2)) Then
                 AddToCrc(cmd, Mid(payload, 2))

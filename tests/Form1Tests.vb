@@ -11,7 +11,7 @@ Public Class Form1Tests
     Private ReadOnly work As String = Path.Combine(Path.GetTempPath(), "axis64-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly sample As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "sample"))
     Private ReadOnly socat As Process
-    Private ReadOnly device As Process
+    Private device As Process
     Private ReadOnly form As New Form1()
     ' The text of each MessageBox closed, in order.
     Private ReadOnly boxes As New List(Of String)
@@ -26,7 +26,7 @@ Public Class Form1Tests
         Do Until File.Exists("COM1") And File.Exists("AXIS") Or Now > deadline
             Thread.Sleep(20)
         Loop
-        device = Process.Start("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Axis64.exe") & """ AXIS")
+        device = StartDevice()
         form.Show()
         AddHandler closer.Tick, AddressOf CloseBoxes
         closer.Start()
@@ -41,6 +41,10 @@ Public Class Form1Tests
         Environment.CurrentDirectory = Path.GetTempPath()
         Directory.Delete(work, True)
     End Sub
+
+    Private Function StartDevice(Optional ByVal unanswered As String = "") As Process
+        Return Process.Start("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Axis64.exe") & """ AXIS " & unanswered)
+    End Function
 
     Private Sub CloseBoxes(ByVal sender As Object, ByVal e As EventArgs)
         For Each f As Form In Application.OpenForms
@@ -156,6 +160,20 @@ Public Class Form1Tests
         Assert.Equal(5, Split(form.txtResult.Text, "PASS").Length - 1)
         Assert.Contains("AXiS 64 CRC - 0331", form.txtResult.Text)
         Assert.Empty(boxes)
+    End Sub
+
+    ' Block 32 had the same mkey file and CRC before it: block 16's missing one may not pass for it.
+    <Fact>
+    Public Sub ABlockWhoseCrcGoesUnansweredFails()
+        device.Kill()
+        device.WaitForExit()
+        device = StartDevice("25") ' block 16's CRC request, 16 + 9
+        OpenAndProgrammeMode()
+        ChooseFirmware(sample)
+        form.cmdStart.PerformClick()
+        Assert.True(WaitFor(form.txtResult, "FAIL", 30), form.txtResult.Text)
+        Assert.Equal(3, Split(form.txtResult.Text, "PASS").Length - 1)
+        Assert.Equal({"Checksum Error. Please re-start the progamme sequence"}, boxes)
     End Sub
 
     <Fact>
