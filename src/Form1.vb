@@ -65,7 +65,7 @@ Public Class Form1
     End Sub
 
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOpen.Click
+    Private Sub cmdOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOpen.Click
         '/////////////////////////////////////////////////////////////////////////////////////
         '// Initialize Comm Ports
         '/////////////////////////////////////////////////////////////////////////////////////
